@@ -1,0 +1,34 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Small flowsheets built with the stand-in host, and the plug-in joined to them as the
+''' window joins it.</summary>
+Friend Module Flowsheets
+    ''' <summary>Domain Axial of block Reactor: 10 m at spacing 1, sections at 0 and 5.</summary>
+    Friend Function NewAxial() As Domain
+        Return New Host.Application().Simulation.Flowsheet.AddBlock("Reactor").AddDomain("Axial", 10, 1, {0, 5})
+    End Function
+
+    Friend Function Capture(ByVal Domain As Domain, Optional ByVal DebugOn As Boolean = False) As PDEInterp
+        Dim Interp As New PDEInterp With {.DebugOn = DebugOn}
+        Interp.Domain = Domain
+        Interp.FindDependents()
+        Return Interp
+    End Function
+
+    Friend Function Position(ByVal Domain As Domain, ByVal i As Integer) As Double
+        Return Domain.Value(i).Value
+    End Function
+
+    ''' <summary>Runs Body with standard output caught, and gives what it wrote.</summary>
+    Friend Function Output(ByVal Body As Action) As String
+        Dim Saved As IO.TextWriter = Console.Out
+        Dim Caught As New IO.StringWriter
+        Console.SetOut(Caught)
+        Try
+            Body()
+        Finally
+            Console.SetOut(Saved)
+        End Try
+        Return Caught.ToString
+    End Function
+End Module
