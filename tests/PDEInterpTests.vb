@@ -122,4 +122,85 @@ Public Class PDEInterpTests
         Assert.Contains("--Interpolating", Interpolation)
         Assert.Single(Text.RegularExpressions.Regex.Matches(Interpolation, "^Reactor\.T\(0\) = ", Text.RegularExpressions.RegexOptions.Multiline))
     End Sub
+
+    <Fact>
+    Public Sub OnlyArraysOverTheDomainOutsideItAreCapturedAndFixedOnesAreNeverWritten()
+        Dim Axial As Domain = NewAxial()
+        Dim Other As Domain = Axial.Parent.AddDomain("Radial", 1, 0.5, {0})
+        Axial.AddArray("Node", VariableKind.Algebraic, 0, {Axial.EndNode})
+        Axial.Parent.AddArray("S", VariableKind.Algebraic, 0, {Other.EndNode})
+        Dim Area As VariableArray = Axial.Parent.AddArray("Area", VariableKind.Fixed, 1.5, {Axial.EndNode})
+        Area.SetValues(Function(z) 2)
+        Dim Interp As New PDEInterp
+
+        Assert.Equal(-1, Interp.FindDependents())
+        Interp.Domain = Axial
+        Assert.Equal(1, Interp.FindDependents())
+        Assert.Equal(1, Interp.FindDependents())
+        Axial.Section(2).SpacingPreference.Value = 0.5
+        Interp.Interpolate()
+
+        Assert.Equal({2.0, 1.5}, {Area.Element(6).Value, Area.Element(15).Value})
+        Assert.Equal(0, Capture(NewAxial()).FindDependents())
+    End Sub
+
+    <Fact>
+    Public Sub ArraysWithMoreThanThreeDomainDimensionsAreReportedAndLeftAlone()
+        Dim Axial As Domain = NewAxial()
+        Dim Whole As DomainSet = Axial.EndNode
+        Axial.Parent.AddBlockArray("Cell", Sub(Cell) Cell.AddArray("W", VariableKind.Algebraic, 0, {Whole, Whole, Whole}), {Axial.Interior})
+        Dim Interp As PDEInterp = Nothing
+        Dim Report As String = Output(Sub() Interp = Capture(Axial))
+        Dim Flowsheet As Flowsheet = Axial.Application.Simulation.Flowsheet
+        Flowsheet.Resolve("Reactor.Cell(2).W(1,1,1)").Value = 7
+        Axial.Section(2).SpacingPreference.Value = 0.5
+        Interp.Interpolate()
+
+        Assert.Contains("!!Reactor.Cell({0}).W({1},{2},{3}) has too many dimensions for interpolation (3 maximum)", Report)
+        Assert.Equal(0, Interp.FindDependents())
+        Assert.Equal(7, Flowsheet.Resolve("Reactor.Cell(2).W(1,1,1)").Value)
+    End Sub
+
+    <Fact>
+    Public Sub NothingIsWrittenWhileTheDomainIsUnchanged()
+        Dim Axial As Domain = NewAxial()
+        Dim T As VariableArray = Axial.Parent.AddArray("T", VariableKind.State, 0, {Axial.EndNode})
+        Dim Interp As PDEInterp = Capture(Axial)
+        T.Element(3).Value = 999
+
+        Assert.Equal("", Output(AddressOf Interp.Interpolate))
+        Assert.Equal(999, T.Element(3).Value)
+    End Sub
+
+    <Fact>
+    Public Sub FixedIndexSetsOfNumbersAreExpandedInArraysAndBlockArrays()
+        Dim Axial As Domain = NewAxial()
+        Dim N As VariableArray = Axial.Parent.AddArray("N", VariableKind.Algebraic, 0, {New Object() {1, 2}, Axial.EndNode})
+        N.SetValues(Function(z) z(0) * z(1))
+        Axial.Parent.AddBlockArray("Tray", Sub(Tray) Tray.AddArray("y", VariableKind.Algebraic, 0, {New Object() {"A"}}), {New Object() {1, 2}, Axial.Interior})
+        Dim Flowsheet As Flowsheet = Axial.Application.Simulation.Flowsheet
+        For i As Integer = 1 To 9
+            Flowsheet.Resolve("Reactor.Tray(2," & i & ").y(""A"")").Value = 3 * i
+        Next
+        Dim Interp As PDEInterp = Capture(Axial)
+
+        Axial.Section(1).SpacingPreference.Value = 0.5
+        Interp.Interpolate()
+
+        Assert.Equal(9.0, N.Element(2, 9).Value, Tolerance)
+        Assert.Equal(13.5, Flowsheet.Resolve("Reactor.Tray(2,9).y(""A"")").Value, Tolerance)
+    End Sub
+
+    <Fact>
+    Public Sub DerivativesAreWrittenOnlyForStates()
+        Dim Axial As Domain = NewAxial()
+        Dim C As VariableArray = Axial.Parent.AddArray("C", VariableKind.Algebraic, 0, {Axial.EndNode})
+        C.SetValues(Function(z) z(0), Function(z) 7)
+        Dim Interp As PDEInterp = Capture(Axial)
+
+        Axial.Section(2).SpacingPreference.Value = 0.5
+        Interp.Interpolate()
+
+        Assert.Equal({5.5, 0.0}, {C.Element(6).Value, C.Element(15).Derivative})
+    End Sub
 End Class

@@ -421,8 +421,7 @@ Public Class VarArray3D
             End If
         Next
 
-        ' Edge (j,Elements,0) searches the diagonal (j,Elements-k,k), and its target position is
-        ' Location(Elements).
+        ' Edge (j,Elements,0) searches the diagonal (j,Elements-k,k).
         For j = 1 To Elements - 1
             'Build LHC slice until bottom of disappearing
             RV = CType(ArrayValues(j.ToString + "," + Elements.ToString + ",0"), RealVariable)
@@ -448,7 +447,7 @@ Public Class VarArray3D
                 Next
                 If il <> ih Then
                     'Interpolate onto variable
-                    RV.Value = LinearInterpolate(Location(Elements), Location(il), _
+                    RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
                 End If
             End If
@@ -553,8 +552,7 @@ Public Class VarArray3D
             End If
         Next
 
-        ' Edge (j,Elements,Elements) searches the diagonal (j,Elements-k,Elements-k), with target
-        ' position Location(Elements).
+        ' Edge (j,Elements,Elements) searches the diagonal (j,Elements-k,Elements-k).
         For j = 1 To Elements - 1
             'Build LHC slice until bottom of disappearing
             RV = CType(ArrayValues(j.ToString + "," + Elements.ToString + "," + Elements.ToString), RealVariable)
@@ -580,7 +578,7 @@ Public Class VarArray3D
                 Next
                 If il <> ih Then
                     'Interpolate onto variable
-                    RV.Value = LinearInterpolate(Location(Elements), Location(il), _
+                    RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
                 End If
             End If
@@ -684,8 +682,7 @@ Public Class VarArray3D
         Next
 
 
-        ' Edge (0,Elements,j) searches the diagonal (k,Elements-k,j), with target position
-        ' Location(Elements).
+        ' Edge (0,Elements,j) searches the diagonal (k,Elements-k,j).
         For j = 1 To Elements - 1
             'Build LHC slice until bottom of disappearing
             RV = CType(ArrayValues("0," + Elements.ToString + "," + j.ToString), RealVariable)
@@ -711,7 +708,7 @@ Public Class VarArray3D
                 Next
                 If il <> ih Then
                     'Interpolate onto variable
-                    RV.Value = LinearInterpolate(Location(Elements), Location(il), _
+                    RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
                 End If
             End If
@@ -966,7 +963,7 @@ Public Class VarArray3D
                     Next
                     If il <> ih Then
                         'Interpolate onto variable
-                        RV.Derivative = LinearInterpolate(Location(Elements), Location(il), _
+                        RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
                     End If
                 End If
@@ -1092,7 +1089,7 @@ Public Class VarArray3D
                     Next
                     If il <> ih Then
                         'Interpolate onto variable
-                        RV.Derivative = LinearInterpolate(Location(Elements), Location(il), _
+                        RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
                     End If
                 End If
@@ -1218,7 +1215,7 @@ Public Class VarArray3D
                     Next
                     If il <> ih Then
                         'Interpolate onto variable
-                        RV.Derivative = LinearInterpolate(Location(Elements), Location(il), _
+                        RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
                     End If
                 End If
