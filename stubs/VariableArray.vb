@@ -166,9 +166,5 @@ Namespace Host
             Next
             Instances = Laid
         End Sub
-
-        Public Function Instance(ParamArray Index As Object()) As Block
-            Return Instances(KeyOf(Index))
-        End Function
     End Class
 End Namespace
