@@ -64,6 +64,19 @@ Namespace Host
         End Function
 
         Friend MustOverride Sub Layout()
+
+        ''' <summary>Keeps the entry of each index that still exists, makes one with Make for each
+        ''' new index, and drops the rest.</summary>
+        Protected Function Relaid(Of T)(ByVal Old As Dictionary(Of String, T), ByVal Make As Func(Of Object(), String, T)) As Dictionary(Of String, T)
+            Dim Laid As New Dictionary(Of String, T)
+            For Each Index As Object() In Indices()
+                Dim Key As String = KeyOf(Index)
+                Dim Entry As T = Nothing
+                If Not Old.TryGetValue(Key, Entry) Then Entry = Make(Index, Key)
+                Laid.Add(Key, Entry)
+            Next
+            Return Laid
+        End Function
     End Class
 
     Public Class VariableArray
@@ -82,14 +95,7 @@ Namespace Host
         ''' <summary>An element whose index still exists keeps its value and derivative; a new one
         ''' takes the default; one out of range is removed.</summary>
         Friend Overrides Sub Layout()
-            Dim Laid As New Dictionary(Of String, Variable)
-            For Each Index As Object() In Indices()
-                Dim Key As String = KeyOf(Index)
-                Dim Element As Variable = Nothing
-                If Not Elements.TryGetValue(Key, Element) Then Element = New Variable(Me, Index, GetPath() & "(" & Key & ")")
-                Laid.Add(Key, Element)
-            Next
-            Elements = Laid
+            Elements = Relaid(Elements, Function(Index, Key) New Variable(Me, Index, GetPath() & "(" & Key & ")"))
         End Sub
 
         Public Function Element(ParamArray Index As Object()) As Variable
@@ -154,17 +160,11 @@ Namespace Host
 
         ''' <summary>Instances are kept, added or removed as the elements of an array are.</summary>
         Friend Overrides Sub Layout()
-            Dim Laid As New Dictionary(Of String, Block)
-            For Each Index As Object() In Indices()
-                Dim Key As String = KeyOf(Index)
-                Dim Instance As Block = Nothing
-                If Not Instances.TryGetValue(Key, Instance) Then
-                    Instance = New Block(Parent, Name & "(" & Key & ")") With {.Owner = Me, .Index = Index}
-                    mvarBuild(Instance)
-                End If
-                Laid.Add(Key, Instance)
-            Next
-            Instances = Laid
+            Instances = Relaid(Instances, Function(Index, Key)
+                                              Dim Instance As New Block(Parent, Name & "(" & Key & ")") With {.Owner = Me, .Index = Index}
+                                              mvarBuild(Instance)
+                                              Return Instance
+                                          End Function)
         End Sub
     End Class
 End Namespace
