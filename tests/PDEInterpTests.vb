@@ -81,6 +81,26 @@ Public Class PDEInterpTests
         Interp.Interpolate()
 
         AssertProfile(Axial, Function(z) z / 10, Function(i) Flowsheet.Resolve("Reactor.Cell(" & i & ").x(""A"")").Value, 1, 1)
+
+        ' A block array in each instance of another: its arrays span the nodes of both.
+        Dim Inner As Domain = NewAxial()
+        Inner.Parent.AddBlockArray("Tray", Sub(Tray) Tray.AddBlockArray("Stage", Sub(Stage) Stage.AddArray("y", VariableKind.Algebraic, 0, {New Object() {"A"}}), {Inner.Interior}), {Inner.Interior})
+        Dim y As Func(Of Integer, Integer, Variable) = Function(i, j) Inner.Application.Simulation.Flowsheet.Resolve("Reactor.Tray(" & i & ").Stage(" & j & ").y(""A"")")
+        For i As Integer = 1 To 9
+            For j As Integer = 1 To 9
+                y(i, j).Value = i + 10 * j
+            Next
+        Next
+        Interp = Capture(Inner)
+
+        Inner.Section(1).SpacingPreference.Value = 0.5
+        Interp.Interpolate()
+
+        ' Rows from position 1 on stay clear of the corner, which is the mean of its neighbours.
+        For i As Integer = 2 To 14
+            Dim Row As Integer = i
+            AssertProfile(Inner, Function(z) Position(Inner, Row) + 10 * z, Function(j) y(Row, j).Value, 1, 1)
+        Next
     End Sub
 
     <Fact>
@@ -105,6 +125,53 @@ Public Class PDEInterpTests
                 Assert.Equal(400, T.Element(15).Value, Tolerance)
                 Assert.Equal(400, T.Element(20).Value, Tolerance)
             End If
+        Next
+
+        ' A coarser spacing whose step passes the old end also takes the old end's value.
+        Dim Coarser As Domain = NewAxial()
+        Dim Profile As VariableArray = Coarser.Parent.AddArray("T", VariableKind.State, 0, {Coarser.EndNode})
+        Profile.SetValues(Function(z) 300 + 10 * z(0), Function(z) -z(0))
+        Dim CoarserInterp As PDEInterp = Capture(Coarser)
+
+        Coarser.Length.Value = 21
+        Coarser.SpacingPreference.Value = 7
+        CoarserInterp.Interpolate()
+
+        Assert.Equal({5.0, 400.0, 400.0}, {Position(Coarser, 1), Profile.Element(2).Value, Profile.Element(3).Value})
+    End Sub
+
+    ''' <summary>The old profile joined by straight lines between its nodes at 0, 1, .., 10.</summary>
+    Private Shared Function Joined(ByVal z As Double) As Double
+        Dim n As Double = Math.Floor(z)
+        Return n * n + (2 * n + 1) * (z - n)
+    End Function
+
+    <Fact>
+    Public Sub ACoarserSpacingInterpolatesBetweenTheNearestOldNodes()
+        Dim Axial As Domain = NewAxial()
+        Dim Whole As DomainSet = Axial.EndNode
+        Dim T As VariableArray = Axial.Parent.AddArray("T", VariableKind.Algebraic, 0, {Whole})
+        T.SetValues(Function(z) z(0) ^ 2)
+        Dim Q As VariableArray = Axial.Parent.AddArray("Q", VariableKind.Algebraic, 0, {Whole, Whole})
+        Q.SetValues(Function(z) z(0) ^ 2 + 10 * z(1) ^ 2)
+        Dim R As VariableArray = Axial.Parent.AddArray("R", VariableKind.Algebraic, 0, {Whole, Whole, Whole})
+        R.SetValues(Function(z) z(0) ^ 2 + 10 * z(1) ^ 2 + 100 * z(2) ^ 2)
+        Dim Interp As PDEInterp = Capture(Axial)
+
+        Axial.SpacingPreference.Value = 2.5
+        Interp.Interpolate()
+
+        Assert.Equal(4, Axial.EndNode.Value)
+        For i As Integer = 0 To 4
+            Dim x As Double = Joined(Position(Axial, i))
+            Assert.Equal(x, T.Element(i).Value, Tolerance)
+            For j As Integer = 0 To 4
+                Dim y As Double = Joined(Position(Axial, j))
+                Assert.Equal(x + 10 * y, Q.Element(i, j).Value, Tolerance)
+                For k As Integer = 0 To 4
+                    Assert.Equal(x + 10 * y + 100 * Joined(Position(Axial, k)), R.Element(i, j, k).Value, Tolerance)
+                Next
+            Next
         Next
     End Sub
 

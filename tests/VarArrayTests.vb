@@ -28,6 +28,15 @@ Public Class VarArrayTests
         ' node 3 lies between its neighbours.
         Assert.Equal({10.0, 28.0, 16.0}, {Entry(G, "0").Value, Entry(G, "10").Value, Entry(G, "3").Value})
         Assert.Equal({0.0, -9.0, -3.0}, {Entry(G, "0").Derivative, Entry(G, "10").Derivative, Entry(G, "3").Derivative})
+
+        ' With one known node both ends take its value; a run of missing nodes lies on the line
+        ' between the known nodes around it.
+        Axial.Parent.AddArray("One", VariableKind.State, 0, {New Object() {5}}).SetValues(Function(z) 7, Function(z) -2)
+        Dim One As VarArray = Captured(New VarArray1D(Axial), "Reactor.One({0})")
+        Assert.Equal({7.0, 7.0, -2.0, -2.0}, {Entry(One, "0").Value, Entry(One, "10").Value, Entry(One, "0").Derivative, Entry(One, "10").Derivative})
+        Axial.Parent.AddArray("Run", VariableKind.State, 0, {New Object() {0, 1, 2, 5, 6, 7, 8, 9, 10}}).SetValues(Function(z) 10 + 2 * z(0), Function(z) -z(0))
+        Dim Run As VarArray = Captured(New VarArray1D(Axial), "Reactor.Run({0})")
+        Assert.Equal({16.0, 18.0, -3.0, -4.0}, {Entry(Run, "3").Value, Entry(Run, "4").Value, Entry(Run, "3").Derivative, Entry(Run, "4").Derivative})
     End Sub
 
     <Fact>
@@ -57,6 +66,17 @@ Public Class VarArrayTests
 
         Axial.Parent.AddArray("P", VariableKind.Algebraic, 0, {Span(0, 10, 4), Span(0, 10)}).SetValues(Function(z) z(0) + 10 * z(1))
         Assert.Equal(54.0, Entry(Captured(New VarArray2D(Axial), "Reactor.P({0},{1})"), "4,5").Value, 9)
+
+        ' A row or column with one known entry gives its edges that value; a cell between unknown
+        ' neighbours stays unknown.
+        Axial.Parent.AddArray("One", VariableKind.State, 0, {New Object() {5}, New Object() {5}}).SetValues(Function(z) 7, Function(z) -2)
+        Dim One As VarArray = Captured(New VarArray2D(Axial), "Reactor.One({0},{1})")
+        For Each Edge As String In {"5,0", "5,10", "0,5", "10,5"}
+            Assert.Equal({7.0, -2.0}, {Entry(One, Edge).Value, Entry(One, Edge).Derivative})
+        Next
+        Axial.Parent.AddArray("Run", VariableKind.State, 0, {New Object() {0, 1, 2, 3, 6, 7, 8, 9, 10}, Span(0, 10)}).SetValues(Function(z) z(0), Function(z) 1)
+        Dim Run As VarArray = Captured(New VarArray2D(Axial), "Reactor.Run({0},{1})")
+        Assert.Equal({Missing, Missing}, {Entry(Run, "4,5").Value, Entry(Run, "5,5").Derivative})
     End Sub
 
     <Fact>
@@ -66,7 +86,8 @@ Public Class VarArrayTests
         Dim W As VarArray = Captured(New VarArray3D(Axial), "Reactor.W({0},{1},{2})")
 
         ' Every edge of the cube lies on the linear field.
-        For Each Edge As String In {"5,0,0", "5,10,0", "0,5,0", "10,5,0", "5,0,10", "5,10,10", "0,5,10", "10,5,10", "0,0,5", "0,10,5", "10,0,5", "10,10,5"}
+        Dim Edges As String() = {"5,0,0", "5,10,0", "0,5,0", "10,5,0", "5,0,10", "5,10,10", "0,5,10", "10,5,10", "0,0,5", "0,10,5", "10,0,5", "10,10,5"}
+        For Each Edge As String In Edges
             Dim Index As Integer() = Edge.Split(","c).Select(Function(x) CInt(x)).ToArray()
             Assert.Equal(Index(0) + 10 * Index(1) + 100 * Index(2), Entry(W, Edge).Value, 9)
             Assert.Equal(-Index(0), Entry(W, Edge).Derivative, 9)
@@ -75,6 +96,17 @@ Public Class VarArrayTests
         Assert.Equal(37.0, Entry(W, "0,0,0").Value, 9)
         Assert.Equal(554.0, Entry(W, "4,5,5").Value, 9)
         Assert.Equal(-4.0, Entry(W, "4,5,5").Derivative, 9)
+
+        ' A diagonal with one known point gives its edge that value; a point between unknown
+        ' neighbours stays unknown.
+        Axial.Parent.AddArray("One", VariableKind.State, 0, {New Object() {5}, New Object() {5}, New Object() {5}}).SetValues(Function(z) 7, Function(z) -2)
+        Dim One As VarArray = Captured(New VarArray3D(Axial), "Reactor.One({0},{1},{2})")
+        For Each Edge As String In Edges
+            Assert.Equal({7.0, -2.0}, {Entry(One, Edge).Value, Entry(One, Edge).Derivative})
+        Next
+        Axial.Parent.AddArray("Run", VariableKind.State, 0, {New Object() {0, 1, 2, 3, 6, 7, 8, 9, 10}, Span(0, 10), Span(0, 10)}).SetValues(Function(z) z(0), Function(z) 1)
+        Dim Run As VarArray = Captured(New VarArray3D(Axial), "Reactor.Run({0},{1},{2})")
+        Assert.Equal({Missing, Missing}, {Entry(Run, "4,5,5").Value, Entry(Run, "5,5,5").Derivative})
     End Sub
 
     <Fact>

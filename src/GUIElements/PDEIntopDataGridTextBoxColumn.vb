@@ -88,6 +88,9 @@ Class PDEIntopDataGridTextBoxColumn
                     ' update are not triggered.
                     MyBase.SetColumnValueAtRow(source, rowNum, SendBack)
                 End If
+            Case Else
+                ' Other columns are written as entered.
+                MyBase.SetColumnValueAtRow(source, rowNum, value)
         End Select
     End Sub
 End Class

@@ -18,10 +18,11 @@ Class WinHelp
         If Len(Help_File) Then
             Dim AdjustedName As String = Trim(Help_File)
             Dim AppPath As String = Application.StartupPath.ToString()
-            ' For example, "...\App\bin" becomes "...\App\Help\" before the file name is added. If
-            ' the path has no "\bin", the name is joined directly to the startup path with no
-            ' separator.
-            Dim FullHelpPath As String = String.Concat(Replace(AppPath, "\bin", "\Help\", , , CompareMethod.Binary), AdjustedName)
+            ' For example, "...\App\bin" and "...\App\bin\Debug" become "...\App\Help\" before the
+            ' file name is added. A path with no "\bin" takes "\Help\" at its end.
+            Dim BinAt As Integer = InStrRev(AppPath, "\bin", , CompareMethod.Binary)
+            Dim FullHelpPath As String = String.Concat(If(BinAt > 0, Left(AppPath, BinAt - 1), AppPath), "\Help\", AdjustedName)
+            If Help_Window <> "" Then FullHelpPath = FullHelpPath + ">" + Help_Window
 
             ' An ID of 0 opens the index instead of a topic.
             If Help_ID <> 0 Then

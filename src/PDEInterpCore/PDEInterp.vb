@@ -77,8 +77,8 @@ Friend Class PDEInterp
     End Sub
 
     ''' <summary>
-    ''' Holds a regex for one dependent block instance and that block's own dependent dimension
-    ''' count.
+    ''' Holds a regex for one dependent block instance and its dependent dimension count, its own
+    ''' and those of the blocks that enclose it.
     ''' </summary>
     Private Structure BlockMatchInfo
         Dim RegExString As String
@@ -235,15 +235,15 @@ Friend Class PDEInterp
 
         Select Case DepDimensions
             Case 1, 2, 3
+                ' This turns the instance name into a regex that matches any index in the
+                ' dependent positions. For example, "Col.Tray(*)" becomes "Col\.Tray\(\d*\)".
+                CompletedVariable = Regex.Replace(CompletedVariable, "\*", "\d*")
+                CompletedVariable = Regex.Replace(CompletedVariable, "\(", "\(")
+                CompletedVariable = Regex.Replace(CompletedVariable, "\)", "\)")
+                CompletedVariable = Regex.Replace(CompletedVariable, "\.", "\.")
                 If Not DepBlocks.Contains(CompletedVariable) Then
                     BI = New BlockMatchInfo
-                    BI.Dimensions = BuildBlock.DepDimensions
-                    ' This turns the instance name into a regex that matches any index in the
-                    ' dependent positions. For example, "Col.Tray(*)" becomes "Col\.Tray\(\d*\)".
-                    CompletedVariable = Regex.Replace(CompletedVariable, "\*", "\d*")
-                    CompletedVariable = Regex.Replace(CompletedVariable, "\(", "\(")
-                    CompletedVariable = Regex.Replace(CompletedVariable, "\)", "\)")
-                    CompletedVariable = Regex.Replace(CompletedVariable, "\.", "\.")
+                    BI.Dimensions = DepDimensions
                     BI.RegExString = CompletedVariable
                     ' The escaped pattern is both the key and the stored RegExString.
                     DepBlocks.Add(CompletedVariable, BI)

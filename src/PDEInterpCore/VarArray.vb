@@ -208,6 +208,10 @@ Namespace PDEInterpCore
                                 iHigh = j
                                 Exit For
                             End If
+                            ' An old node passed on the way becomes the low end, and the high end
+                            ' too if no old node lies at or past the position.
+                            iLow = j
+                            iHigh = j
                         Next j
                         activeRange = True
                     Else
@@ -324,8 +328,8 @@ Namespace PDEInterpCore
 
             ' Now calculate start values
             rvLH = Me.ArrayValues("0")
-            ' A missing first value is extrapolated backwards from the first two known nodes. If
-            ' no node is known, ii equals ih and the marker stays.
+            ' A missing first value is extrapolated backwards from the first two known nodes, or
+            ' takes the value of the only known node. If no node is known, the marker stays.
             If rvLH.Value = -2.0E+99 Then
                 ii = -1
                 ih = -1
@@ -343,7 +347,8 @@ Namespace PDEInterpCore
                         Exit For
                     End If
                 Next
-                If (Not ii = ih) Then
+                If ih = -1 Then ih = ii : rvIH = rvIL
+                If ii <> -1 Then
                     rvLH.Value = LinearInterpolate(Me.Location(0), Me.Location(ii), rvIL.Value, Me.Location(ih), rvIH.Value)
                 End If
             End If
@@ -368,18 +373,21 @@ Namespace PDEInterpCore
                         Exit For
                     End If
                 Next
-                If (Not ii = ih) Then
+                If ii = Elements Then ii = ih : rvIL = rvIH
+                If ih <> Elements Then
                     rvLH.Value = LinearInterpolate(Me.Location(Elements), Me.Location(ii), rvIL.Value, Me.Location(ih), rvIH.Value)
                 End If
             End If
-            ' Each missing interior node is filled from its immediate neighbours only. Because the
-            ' loop runs upward, the left neighbour has already been filled. Example: locations 0,
-            ' 1, 2 with values 10, missing, 30 give 20.
+            ' Each missing interior node is filled from its left neighbour, which the upward loop
+            ' has already filled, and the next known node to its right. Example: locations 0, 1,
+            ' 2, 3 with values 10, missing, missing, 40 give 20 and 30.
             For i = 1 To Elements - 1
                 rvLH = Me.ArrayValues(i.ToString)
                 If rvLH.Value = -2.0E+99 Then
                     ii = i - 1
-                    ih = i + 1
+                    For ih = i + 1 To Elements - 1
+                        If Me.ArrayValues(ih.ToString).Value <> -2.0E+99 Then Exit For
+                    Next
                     rvIL = Me.ArrayValues(ii.ToString)
                     rvIH = Me.ArrayValues(ih.ToString)
                     Try
@@ -411,7 +419,8 @@ Namespace PDEInterpCore
                             Exit For
                         End If
                     Next
-                    If (Not ii = ih) Then
+                    If ih = -1 Then ih = ii : rvIH = rvIL
+                    If ii <> -1 Then
                         rvLH.Derivative = LinearInterpolate(Me.Location(0), Me.Location(ii), rvIL.Derivative, Me.Location(ih), rvIH.Derivative)
                     End If
                 End If
@@ -433,7 +442,8 @@ Namespace PDEInterpCore
                             Exit For
                         End If
                     Next
-                    If (Not ii = ih) Then
+                    If ii = Elements Then ii = ih : rvIL = rvIH
+                    If ih <> Elements Then
                         rvLH.Derivative = LinearInterpolate(Me.Location(Elements), Me.Location(ii), rvIL.Derivative, Me.Location(ih), rvIH.Derivative)
                     End If
                 End If
@@ -441,7 +451,9 @@ Namespace PDEInterpCore
                     rvLH = Me.ArrayValues(i.ToString)
                     If rvLH.Derivative = -2.0E+99 Then
                         ii = i - 1
-                        ih = i + 1
+                        For ih = i + 1 To Elements - 1
+                            If Me.ArrayValues(ih.ToString).Derivative <> -2.0E+99 Then Exit For
+                        Next
                         rvIL = Me.ArrayValues(ii.ToString)
                         rvIH = Me.ArrayValues(ih.ToString)
                         Try

@@ -69,11 +69,16 @@ Public Class VarArray2D
                 'last call.  We need to simply search forward to find the correct index value.
 
                 If Me.DomainObject.Value(i).Value("BaseUnits") / ubu > Me.Location(xh) / lbu Then
-                    ' This runs only when the node has passed the current upper bracket. The old
-                    ' upper becomes the new lower, and the search resumes from there.
+                    ' This runs only when the node has passed the current upper bracket. The search
+                    ' resumes from the old upper, and the lower follows it to the last element below
+                    ' the node.
                     xl = xh
                     For k = xl + 1 To Me.Elements
                         If Me.Location(k) / lbu >= Me.DomainObject.Value(i).Value("BaseUnits") / ubu Then xh = k : Exit For
+                        ' An element passed on the way becomes the lower bracket, and the upper too if
+                        ' no element lies at or past the node.
+                        xl = k
+                        xh = k
                     Next
                     calcl = True
                 Else
@@ -106,6 +111,10 @@ Public Class VarArray2D
                         yl = yh
                         For k = yl + 1 To Me.Elements
                             If Me.Location(k) / lbu >= Me.DomainObject.Value(j).Value("BaseUnits") / ubu Then yh = k : Exit For
+                            ' An element passed on the way becomes the lower bracket, and the upper too if
+                            ' no element lies at or past the node.
+                            yl = k
+                            yh = k
                         Next
                         calch = True
                     Else
@@ -282,9 +291,10 @@ Public Class VarArray2D
                     f12 = Me.ArrayValues(i.ToString & "," & j.ToString)
                     If f12.Value <> -2.0E+99 Then nextp = j : Exit For
                 Next
-                ' When no known entry is found, prevp and nextp both remain 0, so the cell keeps
-                ' the marker.
-                If prevp <> nextp Then FWork.Value = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Value, Me.Location(nextp), f12.Value)
+                ' With one known entry the cell takes its value. When no known entry is found,
+                ' prevp remains 0, so the cell keeps the marker.
+                If nextp = 0 Then nextp = prevp : f12 = f11
+                If prevp <> 0 Then FWork.Value = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Value, Me.Location(nextp), f12.Value)
             End If
         Next
 
@@ -304,7 +314,8 @@ Public Class VarArray2D
                     f11 = Me.ArrayValues(i.ToString & "," & j.ToString)
                     If f11.Value <> -2.0E+99 Then nextp = j : Exit For
                 Next
-                If prevp <> nextp Then FWork.Value = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Value, Me.Location(prevp), f12.Value)
+                If nextp = Me.Elements Then nextp = prevp : f11 = f12
+                If prevp <> Me.Elements Then FWork.Value = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Value, Me.Location(prevp), f12.Value)
             End If
         Next
 
@@ -324,7 +335,8 @@ Public Class VarArray2D
                     f12 = Me.ArrayValues(j.ToString & "," & i.ToString)
                     If f12.Value <> -2.0E+99 Then nextp = j : Exit For
                 Next
-                If prevp <> nextp Then FWork.Value = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Value, Me.Location(nextp), f12.Value)
+                If nextp = 0 Then nextp = prevp : f12 = f11
+                If prevp <> 0 Then FWork.Value = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Value, Me.Location(nextp), f12.Value)
             End If
         Next
 
@@ -344,7 +356,8 @@ Public Class VarArray2D
                     f11 = Me.ArrayValues(j.ToString & "," & i.ToString)
                     If f11.Value <> -2.0E+99 Then nextp = j : Exit For
                 Next
-                If prevp <> nextp Then FWork.Value = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Value, Me.Location(prevp), f12.Value)
+                If nextp = Me.Elements Then nextp = prevp : f11 = f12
+                If prevp <> Me.Elements Then FWork.Value = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Value, Me.Location(prevp), f12.Value)
             End If
         Next
 
@@ -366,9 +379,10 @@ Public Class VarArray2D
                     f21 = Me.ArrayValues(nextp.ToString & "," & prevq.ToString)
                     f12 = Me.ArrayValues(prevp.ToString & "," & nextq.ToString)
                     f22 = Me.ArrayValues(nextp.ToString & "," & nextq.ToString)
-                    ' If the interpolation throws, the cell keeps the marker.
+                    ' If a neighbour is still unknown or the interpolation throws, the cell keeps the
+                    ' marker.
                     Try
-                        FWork.Value = Me.BiLinearInterpolate(Me.Location(CInt(i)), Me.Location(CInt(j)), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Value, f21.Value, f12.Value, f22.Value)
+                        If f11.Value <> -2.0E+99 And f21.Value <> -2.0E+99 And f12.Value <> -2.0E+99 And f22.Value <> -2.0E+99 Then FWork.Value = Me.BiLinearInterpolate(Me.Location(CInt(i)), Me.Location(CInt(j)), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Value, f21.Value, f12.Value, f22.Value)
                     Catch ex
                         'Not possible to interpolate here
                     End Try
@@ -428,7 +442,8 @@ Public Class VarArray2D
                         f12 = Me.ArrayValues(i.ToString & "," & j.ToString)
                         If f12.Derivative <> -2.0E+99 Then nextp = j : Exit For
                     Next
-                    If prevp <> nextp Then FWork.Derivative = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Derivative, Me.Location(nextp), f12.Derivative)
+                    If nextp = 0 Then nextp = prevp : f12 = f11
+                    If prevp <> 0 Then FWork.Derivative = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Derivative, Me.Location(nextp), f12.Derivative)
                 End If
             Next
 
@@ -446,7 +461,8 @@ Public Class VarArray2D
                         f11 = Me.ArrayValues(i.ToString & "," & j.ToString)
                         If f11.Derivative <> -2.0E+99 Then nextp = j : Exit For
                     Next
-                    If prevp <> nextp Then FWork.Derivative = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Derivative, Me.Location(prevp), f12.Derivative)
+                    If nextp = Me.Elements Then nextp = prevp : f11 = f12
+                    If prevp <> Me.Elements Then FWork.Derivative = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Derivative, Me.Location(prevp), f12.Derivative)
                 End If
             Next
 
@@ -464,7 +480,8 @@ Public Class VarArray2D
                         f12 = Me.ArrayValues(j.ToString & "," & i.ToString)
                         If f12.Derivative <> -2.0E+99 Then nextp = j : Exit For
                     Next
-                    If prevp <> nextp Then FWork.Derivative = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Derivative, Me.Location(nextp), f12.Derivative)
+                    If nextp = 0 Then nextp = prevp : f12 = f11
+                    If prevp <> 0 Then FWork.Derivative = Me.LinearInterpolate(Me.Location(0), Me.Location(prevp), f11.Derivative, Me.Location(nextp), f12.Derivative)
                 End If
             Next
 
@@ -482,7 +499,8 @@ Public Class VarArray2D
                         f11 = Me.ArrayValues(j.ToString & "," & i.ToString)
                         If f11.Derivative <> -2.0E+99 Then nextp = j : Exit For
                     Next
-                    If prevp <> nextp Then FWork.Derivative = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Derivative, Me.Location(prevp), f12.Derivative)
+                    If nextp = Me.Elements Then nextp = prevp : f11 = f12
+                    If prevp <> Me.Elements Then FWork.Derivative = Me.LinearInterpolate(Me.Location(Me.Elements), Me.Location(nextp), f11.Derivative, Me.Location(prevp), f12.Derivative)
                 End If
             Next
 
@@ -499,7 +517,7 @@ Public Class VarArray2D
                         f12 = Me.ArrayValues(prevp.ToString & "," & nextq.ToString)
                         f22 = Me.ArrayValues(nextp.ToString & "," & nextq.ToString)
                         Try
-                            FWork.Derivative = Me.BiLinearInterpolate(Me.Location(CInt(i)), Me.Location(CInt(j)), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Derivative, f21.Derivative, f12.Derivative, f22.Derivative)
+                            If f11.Derivative <> -2.0E+99 And f21.Derivative <> -2.0E+99 And f12.Derivative <> -2.0E+99 And f22.Derivative <> -2.0E+99 Then FWork.Derivative = Me.BiLinearInterpolate(Me.Location(CInt(i)), Me.Location(CInt(j)), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Derivative, f21.Derivative, f12.Derivative, f22.Derivative)
                         Catch ex
                         End Try
                     End If

@@ -100,8 +100,8 @@ Public Class VarArray3D
                 LeftFound = True
             Else
                 ' The bracket only moves forward, and only once the target passes Location(ih). il
-                ' takes the old ih rather than the nearest location below the target. With
-                ' locations 0,1,2,3, bracket (0,1) and target 2.5, the new bracket is (1,3).
+                ' takes the nearest location below the target. With locations 0,1,2,3, bracket
+                ' (0,1) and target 2.5, the new bracket is (2,3).
                 If DomainObject.Value(i).Value("BaseUnits") / SValue > Location(ih) / SLength Then
                     il = ih
                     For j = il + 1 To Elements
@@ -109,6 +109,10 @@ Public Class VarArray3D
                             ih = j
                             Exit For
                         End If
+                        ' A location passed on the way becomes the low end, and the high end too
+                        ' if no location lies at or past the target.
+                        il = j
+                        ih = j
                     Next
                     LeftFound = True
                 Else
@@ -148,6 +152,10 @@ Public Class VarArray3D
                                 jh = k
                                 Exit For
                             End If
+                            ' A location passed on the way becomes the low end, and the high end too
+                            ' if no location lies at or past the target.
+                            jl = k
+                            jh = k
                         Next
                         RightFound = True
                     Else
@@ -184,6 +192,10 @@ Public Class VarArray3D
                                     kh = n
                                     Exit For
                                 End If
+                                ' A location passed on the way becomes the low end, and the high end too
+                                ' if no location lies at or past the target.
+                                kl = n
+                                kh = n
                             Next
                             Found3 = True
                         Else
@@ -386,8 +398,9 @@ Public Class VarArray3D
         Dim il, ih As Integer
         ' Twelve edge passes follow, one per cube edge, each over the inner indices 1..Elements-1
         ' with the corners excluded. A missing edge point is filled from the first two present
-        ' points on a diagonal that runs from the edge into the cube. Here (j,0,0) looks along
-        ' (j,k,k); with Elements = 4, the point (2,0,0) checks (2,1,1), (2,2,2) and (2,3,3).
+        ' points, or takes the value of the only one, on a diagonal that runs from the edge into
+        ' the cube. Here (j,0,0) looks along (j,k,k); with Elements = 4, the point (2,0,0) checks
+        ' (2,1,1), (2,2,2) and (2,3,3).
         For j = 1 To Elements - 1
             'Build LHC slice until bottom of disappearing
             RV = CType(ArrayValues(j.ToString + ",0,0"), RealVariable)
@@ -413,7 +426,8 @@ Public Class VarArray3D
                 Next
                 ' The target position is Location(0); Location(il) and Location(ih) are the step
                 ' positions of the two points found on the diagonal.
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -445,7 +459,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -478,7 +493,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -511,7 +527,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -544,7 +561,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -576,7 +594,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -608,7 +627,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -640,7 +660,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -673,7 +694,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -706,7 +728,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -738,7 +761,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -770,7 +794,8 @@ Public Class VarArray3D
                         Exit For
                     End If
                 Next
-                If il <> ih Then
+                If ih = 0 Then ih = il : RV2 = RV1
+                If il <> 0 Then
                     'Interpolate onto variable
                     RV.Value = LinearInterpolate(Location(0), Location(il), _
                             RV1.Value, Location(ih), RV2.Value)
@@ -881,10 +906,11 @@ Public Class VarArray3D
                         VU1S2T2 = CType(ArrayValues(IEl.ToString + "," + JEh.ToString + "," + KEh.ToString), RealVariable)
                         VU2S2T2 = CType(ArrayValues(IEh.ToString + "," + JEh.ToString + "," + KEh.ToString), RealVariable)
 
-                        ' Location serves x, y and z alike. A failed interpolation is swallowed
-                        ' and leaves the point at the sentinel.
+                        ' Location serves x, y and z alike. A point with a neighbour still unknown,
+                        ' or whose interpolation fails, is left at the sentinel.
                         Try
-                            RV.Value = _
+                            If VU1S1T1.Value <> -2.0E+99 And VU2S1T1.Value <> -2.0E+99 And VU1S2T1.Value <> -2.0E+99 And VU2S2T1.Value <> -2.0E+99 And _
+                                VU1S1T2.Value <> -2.0E+99 And VU2S1T2.Value <> -2.0E+99 And VU1S2T2.Value <> -2.0E+99 And VU2S2T2.Value <> -2.0E+99 Then RV.Value = _
                             TriLinearInterpolate(Location(i), Location(j), Location(k), Location(IEl), Location(IEh), _
                                 Location(JEl), Location(JEh), Location(KEl), Location(KEh), _
                                 VU1S1T1.Value, VU2S1T1.Value, VU1S2T1.Value, VU2S2T1.Value, _
@@ -930,7 +956,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -961,7 +988,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -993,7 +1021,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1024,7 +1053,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1056,7 +1086,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1087,7 +1118,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1118,7 +1150,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1149,7 +1182,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1181,7 +1215,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1213,7 +1248,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1244,7 +1280,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1275,7 +1312,8 @@ Public Class VarArray3D
                             Exit For
                         End If
                     Next
-                    If il <> ih Then
+                    If ih = 0 Then ih = il : RV2 = RV1
+                    If il <> 0 Then
                         'Interpolate onto variable
                         RV.Derivative = LinearInterpolate(Location(0), Location(il), _
                                 RV1.Derivative, Location(ih), RV2.Derivative)
@@ -1356,7 +1394,7 @@ Public Class VarArray3D
                 For j = 1 To Elements - 1
                     For k = 1 To Elements - 1
                         ' Interior derivatives follow the same visiting-order dependence as the
-                        ' values; a failed interpolation leaves the sentinel.
+                        ' values; an unknown neighbour or a failed interpolation leaves the sentinel.
                         RV = CType(ArrayValues(i.ToString + "," + j.ToString + "," + k.ToString), RealVariable)
                         If RV.Derivative = (-2.0E+99) Then
                             'New main case for disappearing variables!
@@ -1380,7 +1418,8 @@ Public Class VarArray3D
                             VU2S2T2 = CType(ArrayValues(IEh.ToString + "," + JEh.ToString + "," + KEh.ToString), RealVariable)
 
                             Try
-                                RV.Derivative = _
+                                If VU1S1T1.Derivative <> -2.0E+99 And VU2S1T1.Derivative <> -2.0E+99 And VU1S2T1.Derivative <> -2.0E+99 And VU2S2T1.Derivative <> -2.0E+99 And _
+                                    VU1S1T2.Derivative <> -2.0E+99 And VU2S1T2.Derivative <> -2.0E+99 And VU1S2T2.Derivative <> -2.0E+99 And VU2S2T2.Derivative <> -2.0E+99 Then RV.Derivative = _
                                 TriLinearInterpolate(Location(i), Location(j), Location(k), Location(IEl), Location(IEh), _
                                     Location(JEl), Location(JEh), Location(KEl), Location(KEh), _
                                     VU1S1T1.Derivative, VU2S1T1.Derivative, VU1S2T1.Derivative, VU2S2T1.Derivative, _
