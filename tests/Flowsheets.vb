@@ -8,6 +8,13 @@ Friend Module Flowsheets
         Return New Host.Application().Simulation.Flowsheet.AddBlock("Reactor").AddDomain("Axial", 10, 1, {0, 5})
     End Function
 
+    ''' <summary>State profile Reactor.T over the whole domain: 300 + 10 z, derivative -z.</summary>
+    Friend Function NewProfile(ByVal Axial As Domain) As VariableArray
+        Dim T As VariableArray = Axial.Parent.AddArray("T", VariableKind.State, 0, {Axial.EndNode})
+        T.SetValues(Function(z) 300 + 10 * z(0), Function(z) -z(0))
+        Return T
+    End Function
+
     Friend Function Capture(ByVal Domain As Domain, Optional ByVal DebugOn As Boolean = False) As PDEInterp
         Dim Interp As New PDEInterp With {.DebugOn = DebugOn}
         Interp.Domain = Domain

@@ -12,8 +12,7 @@ Public Class PDEInterpTests
     <Fact>
     Public Sub StateAndAlgebraicProfilesFollowANewSpacing()
         Dim Axial As Domain = NewAxial()
-        Dim T As VariableArray = Axial.Parent.AddArray("T", VariableKind.State, 0, {Axial.EndNode})
-        T.SetValues(Function(z) 300 + 10 * z(0), Function(z) -z(0))
+        Dim T As VariableArray = NewProfile(Axial)
         Dim C As VariableArray = Axial.Parent.AddArray("C", VariableKind.Algebraic, 0, {New Object() {"A", "B"}, Axial.EndNode})
         C.SetValues(Function(z) If(z(0) = "A", 1 - 0.05 * z(1), 0.05 * z(1)))
         Dim Interp As PDEInterp = Capture(Axial)
@@ -107,8 +106,7 @@ Public Class PDEInterpTests
     Public Sub ALongerDomainIsStretchedOrExtendedAtItsEnd()
         For Each Stretch As Boolean In {True, False}
             Dim Axial As Domain = NewAxial()
-            Dim T As VariableArray = Axial.Parent.AddArray("T", VariableKind.State, 0, {Axial.EndNode})
-            T.SetValues(Function(z) 300 + 10 * z(0), Function(z) -z(0))
+            Dim T As VariableArray = NewProfile(Axial)
             Dim Interp As PDEInterp = Capture(Axial)
             Interp.StretchProfile = Stretch
 
@@ -129,8 +127,7 @@ Public Class PDEInterpTests
 
         ' A coarser spacing whose step passes the old end also takes the old end's value.
         Dim Coarser As Domain = NewAxial()
-        Dim Profile As VariableArray = Coarser.Parent.AddArray("T", VariableKind.State, 0, {Coarser.EndNode})
-        Profile.SetValues(Function(z) 300 + 10 * z(0), Function(z) -z(0))
+        Dim Profile As VariableArray = NewProfile(Coarser)
         Dim CoarserInterp As PDEInterp = Capture(Coarser)
 
         Coarser.Length.Value = 21

@@ -7,12 +7,6 @@ Public Class WindowTests
         Return Window
     End Function
 
-    Private Shared Function NewProfile(ByVal Axial As Domain) As VariableArray
-        Dim T As VariableArray = Axial.Parent.AddArray("T", VariableKind.State, 0, {Axial.EndNode})
-        T.SetValues(Function(z) 300 + 10 * z(0), Function(z) -z(0))
-        Return T
-    End Function
-
     <Fact>
     Public Sub TakingADomainListsItsSectionsAndCapturesItsDependents()
         Dim Axial As Domain = NewAxial()
