@@ -19,9 +19,8 @@ Module Help
                     ' to show it then we need to pass it on.
                     HelpPath = HelpPath + ">" + Help_Window
                 End If
-                ' False converts to 0 here, so any nonzero ID opens that topic and 0 opens the
-                ' index.
-                If Help_ID <> False Then
+                ' Any nonzero ID opens that topic and 0 opens the index.
+                If Help_ID <> 0 Then
                     ' If the help ID is passed then assume that we want detailed help.
                     ObjHTMLHelp.ShowContextHelp(HelpPath, Help_ID)
                 Else

@@ -61,7 +61,7 @@ Public Class Section
         Set(ByVal Value As Double)
             ' A value equal to the cached one is not written back. After the model changes
             ' elsewhere, call Refresh first.
-            If (Value) <> mvarLocation Then
+            If Value <> mvarLocation Then
                 mvarLocation = Value
                 Commit()
             End If
@@ -91,7 +91,7 @@ Public Class Section
             Return mvarSpacingPreference
         End Get
         Set(ByVal Value As Double)
-            If (Value) <> mvarSpacingPreference Then
+            If Value <> mvarSpacingPreference Then
                 mvarSpacingPreference = Value
                 Commit()
             End If

@@ -17,7 +17,7 @@ Class WinHelp
 
         If Len(Help_File) Then
             Dim AdjustedName As String = Trim(Help_File)
-            Dim AppPath As String = Application.StartupPath.ToString()
+            Dim AppPath As String = Application.StartupPath
             ' For example, "...\App\bin" and "...\App\bin\Debug" become "...\App\Help\" before the
             ' file name is added. A path with no "\bin" takes "\Help\" at its end.
             Dim BinAt As Integer = InStrRev(AppPath, "\bin", , CompareMethod.Binary)

@@ -123,7 +123,6 @@ Friend Class PDEInterp
         Dim da As DepArray
         Dim i As Integer
         Dim j As Integer
-        Dim h As Integer
         Dim BIfound As Boolean
         Dim BI As BlockMatchInfo
         Dim BILen As Integer
@@ -158,7 +157,7 @@ Friend Class PDEInterp
                         ' The longest matching pattern wins because it is the most specific
                         ' enclosing block. Its dependent dimension count is carried into the
                         ' recursion as PreDimensions.
-                        If ddb.Value.RegExString.ToString.Length > BILen Then
+                        If BI.RegExString.Length > BILen Then
                             BIfound = True
                             BMatch = BI.RegExString
                             BILen = BI.RegExString.Length
@@ -406,7 +405,6 @@ Friend Class PDEInterp
 
         Dim dd As DictionaryEntry
         Dim da As DepArray
-        Dim i As Integer
         Dim j As Integer
         Dim h As Integer
         Dim BIfound As Boolean
@@ -436,7 +434,7 @@ Friend Class PDEInterp
                 ' FindVarArrays runs after the Domain setter has filled DepBlocks, so every block
                 ' pattern is available here.
                 If Regex.IsMatch(da.ArrayPath.Substring(0, da.ArrayPath.LastIndexOf(".")), "^" & BI.RegExString) Then
-                    If ddb.Value.RegExString.ToString.Length > BILen Then
+                    If BI.RegExString.Length > BILen Then
                         BIfound = True
                         BMatch = BI.RegExString
                         BILen = BI.RegExString.Length

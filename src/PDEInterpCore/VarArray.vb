@@ -23,13 +23,11 @@ Namespace PDEInterpCore
                 VarPattern = mvarVarPattern
             End Get
             Set(ByVal Value As String)
-                Dim buffer As String
                 mvarVarPattern = Value
-                buffer = Value
                 ' The pattern must contain "(". Only the text before the last "(" is tested for
                 ' the derivative and integral suffixes. The whole pattern is also a format string
                 ' whose {0} takes the node index.
-                buffer = buffer.Substring(0, buffer.LastIndexOf("("))
+                Dim buffer As String = Value.Substring(0, Value.LastIndexOf("("))
                 mvarIsSpatial = (buffer.EndsWith(".ddx") OrElse buffer.EndsWith(".ddy") OrElse buffer.EndsWith(".ddz")) OrElse (buffer.EndsWith(".d2dx2") OrElse buffer.EndsWith(".d2dy2") OrElse buffer.EndsWith(".d2dz2"))
                 mvarIsIntegral = (buffer.EndsWith(".idx") OrElse buffer.EndsWith(".idy") OrElse buffer.EndsWith(".idz")) OrElse (buffer.EndsWith(".idxdy") OrElse buffer.EndsWith(".idxdz") OrElse buffer.EndsWith(".idydz")) OrElse buffer.EndsWith("idxdydz")
             End Set

@@ -35,7 +35,7 @@ Public Class VarArray2D
             ubu = 1.0#
         Else
             lbu = Me.DomainLength
-            ubu = CDbl(Me.DomainObject.Length.Value("BaseUnits"))
+            ubu = Me.DomainObject.Length.Value("BaseUnits")
         End If
 
         'Loop over interpolation points
@@ -160,8 +160,8 @@ Public Class VarArray2D
                             ' The node coordinates are multiplied by lbu/ubu to bring them back to
                             ' the scale of Location. In the example above, node 2 m becomes
                             ' element location 1.
-                            v.Value("BaseUnits") = Me.BiLinearInterpolate(CDbl(Me.DomainObject.Value(i).Value("BaseUnits") * lbu / ubu), (Me.DomainObject.Value(j).Value("BaseUnits") * lbu / ubu), (Me.Location(xl)), (Me.Location(xh)), (Me.Location(yl)), (Me.Location(yh)), f11.Value, f12.Value, f21.Value, f22.Value)
-                            If HasStates = True And IsSpatial = False And IsIntegral = False Then v.Derivative = Me.BiLinearInterpolate(CDbl(Me.DomainObject.Value(i).Value("BaseUnits") * lbu / ubu), (Me.DomainObject.Value(j).Value("BaseUnits") * lbu / ubu), (Me.Location(xl)), (Me.Location(xh)), (Me.Location(yl)), (Me.Location(yh)), f11.Derivative, f12.Derivative, f21.Derivative, f22.Derivative)       'Only interpolate states
+                            v.Value("BaseUnits") = Me.BiLinearInterpolate(Me.DomainObject.Value(i).Value("BaseUnits") * lbu / ubu, Me.DomainObject.Value(j).Value("BaseUnits") * lbu / ubu, Me.Location(xl), Me.Location(xh), Me.Location(yl), Me.Location(yh), f11.Value, f12.Value, f21.Value, f22.Value)
+                            If HasStates = True And IsSpatial = False And IsIntegral = False Then v.Derivative = Me.BiLinearInterpolate(Me.DomainObject.Value(i).Value("BaseUnits") * lbu / ubu, Me.DomainObject.Value(j).Value("BaseUnits") * lbu / ubu, Me.Location(xl), Me.Location(xh), Me.Location(yl), Me.Location(yh), f11.Derivative, f12.Derivative, f21.Derivative, f22.Derivative)       'Only interpolate states
                         Catch ex As Exception
                             ' An interpolation failure is reported and the loop continues, so that
                             ' variable keeps its previous value.
@@ -382,7 +382,7 @@ Public Class VarArray2D
                     ' If a neighbour is still unknown or the interpolation throws, the cell keeps the
                     ' marker.
                     Try
-                        If f11.Value <> -2.0E+99 And f21.Value <> -2.0E+99 And f12.Value <> -2.0E+99 And f22.Value <> -2.0E+99 Then FWork.Value = Me.BiLinearInterpolate(Me.Location(CInt(i)), Me.Location(CInt(j)), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Value, f21.Value, f12.Value, f22.Value)
+                        If f11.Value <> -2.0E+99 And f21.Value <> -2.0E+99 And f12.Value <> -2.0E+99 And f22.Value <> -2.0E+99 Then FWork.Value = Me.BiLinearInterpolate(Me.Location(i), Me.Location(j), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Value, f21.Value, f12.Value, f22.Value)
                     Catch ex
                         'Not possible to interpolate here
                     End Try
@@ -517,7 +517,7 @@ Public Class VarArray2D
                         f12 = Me.ArrayValues(prevp.ToString & "," & nextq.ToString)
                         f22 = Me.ArrayValues(nextp.ToString & "," & nextq.ToString)
                         Try
-                            If f11.Derivative <> -2.0E+99 And f21.Derivative <> -2.0E+99 And f12.Derivative <> -2.0E+99 And f22.Derivative <> -2.0E+99 Then FWork.Derivative = Me.BiLinearInterpolate(Me.Location(CInt(i)), Me.Location(CInt(j)), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Derivative, f21.Derivative, f12.Derivative, f22.Derivative)
+                            If f11.Derivative <> -2.0E+99 And f21.Derivative <> -2.0E+99 And f12.Derivative <> -2.0E+99 And f22.Derivative <> -2.0E+99 Then FWork.Derivative = Me.BiLinearInterpolate(Me.Location(i), Me.Location(j), Me.Location(prevp), Me.Location(nextp), Me.Location(prevq), Me.Location(nextq), f11.Derivative, f21.Derivative, f12.Derivative, f22.Derivative)
                         Catch ex
                         End Try
                     End If

@@ -513,7 +513,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
+                    RV1 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -521,7 +521,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(((Elements) - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
+                    RV2 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -547,7 +547,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV1 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -555,7 +555,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV2 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -580,7 +580,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(j.ToString + "," + ((Elements) - k).ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV1 = CType(ArrayValues(j.ToString + "," + (Elements - k).ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -588,7 +588,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(j.ToString + "," + ((Elements) - k).ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV2 = CType(ArrayValues(j.ToString + "," + (Elements - k).ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -613,7 +613,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV1 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -621,7 +621,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV2 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -646,7 +646,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV1 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -654,7 +654,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                    RV2 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -680,7 +680,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(k.ToString + "," + (k).ToString + "," + j.ToString), RealVariable)
+                    RV1 = CType(ArrayValues(k.ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -688,7 +688,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(k.ToString + "," + (k).ToString + "," + j.ToString), RealVariable)
+                    RV2 = CType(ArrayValues(k.ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -714,7 +714,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point 
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(k.ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                    RV1 = CType(ArrayValues(k.ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -722,7 +722,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(k.ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                    RV2 = CType(ArrayValues(k.ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -747,7 +747,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point 
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
+                    RV1 = CType(ArrayValues((Elements - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -755,7 +755,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(((Elements) - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
+                    RV2 = CType(ArrayValues((Elements - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -780,7 +780,7 @@ Public Class VarArray3D
                 ih = 0
                 'Find 1st point 
                 For k = il + 1 To Elements - 1
-                    RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                    RV1 = CType(ArrayValues((Elements - k).ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                     If RV1.Value <> -2.0E+99 Then
                         il = k
                         Exit For
@@ -788,7 +788,7 @@ Public Class VarArray3D
                 Next
                 'Find 2nd point
                 For k = il + 1 To Elements - 1
-                    RV2 = CType(ArrayValues(((Elements) - k).ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                    RV2 = CType(ArrayValues((Elements - k).ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                     If RV2.Value <> -2.0E+99 Then
                         ih = k
                         Exit For
@@ -1039,7 +1039,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
+                        RV1 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1047,7 +1047,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(((Elements) - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
+                        RV2 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + k.ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1072,7 +1072,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV1 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1080,7 +1080,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV2 = CType(ArrayValues(j.ToString + "," + k.ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1104,7 +1104,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(j.ToString + "," + ((Elements) - k).ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV1 = CType(ArrayValues(j.ToString + "," + (Elements - k).ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1112,7 +1112,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(j.ToString + "," + ((Elements) - k).ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV2 = CType(ArrayValues(j.ToString + "," + (Elements - k).ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1136,7 +1136,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV1 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1144,7 +1144,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV2 = CType(ArrayValues(k.ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1168,7 +1168,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV1 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1176,7 +1176,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + ((Elements) - k).ToString), RealVariable)
+                        RV2 = CType(ArrayValues((Elements - k).ToString + "," + j.ToString + "," + (Elements - k).ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1201,7 +1201,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(k.ToString + "," + (k).ToString + "," + j.ToString), RealVariable)
+                        RV1 = CType(ArrayValues(k.ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1209,7 +1209,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(k.ToString + "," + (k).ToString + "," + j.ToString), RealVariable)
+                        RV2 = CType(ArrayValues(k.ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1234,7 +1234,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point 
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(k.ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                        RV1 = CType(ArrayValues(k.ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1242,7 +1242,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(k.ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                        RV2 = CType(ArrayValues(k.ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1266,7 +1266,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point 
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
+                        RV1 = CType(ArrayValues((Elements - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1274,7 +1274,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(((Elements) - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
+                        RV2 = CType(ArrayValues((Elements - k).ToString + "," + k.ToString + "," + j.ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
@@ -1298,7 +1298,7 @@ Public Class VarArray3D
                     ih = 0
                     'Find 1st point 
                     For k = il + 1 To Elements - 1
-                        RV1 = CType(ArrayValues(((Elements) - k).ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                        RV1 = CType(ArrayValues((Elements - k).ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                         If RV1.Derivative <> -2.0E+99 Then
                             il = k
                             Exit For
@@ -1306,7 +1306,7 @@ Public Class VarArray3D
                     Next
                     'Find 2nd point
                     For k = il + 1 To Elements - 1
-                        RV2 = CType(ArrayValues(((Elements) - k).ToString + "," + ((Elements) - k).ToString + "," + j.ToString), RealVariable)
+                        RV2 = CType(ArrayValues((Elements - k).ToString + "," + (Elements - k).ToString + "," + j.ToString), RealVariable)
                         If RV2.Derivative <> -2.0E+99 Then
                             ih = k
                             Exit For
