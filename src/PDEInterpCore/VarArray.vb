@@ -161,19 +161,19 @@ Namespace PDEInterpCore
             Dim i, j, iLow, iHigh As Integer
             Dim vName As String
             Dim activeRange As Boolean
-            Dim length As Double
-            Dim lengthOrig As Double
+            Dim oldLength As Double
+            Dim newLength As Double
 
             ' With Stretch, positions are compared as fractions of each grid's length.
             ' DomainLength was read at construction and the domain's length is read now. Example:
             ' old length 2 and new length 4 map the new node at 2.0 to 2.0*2/4 = 1.0 on the old
             ' grid.
             If Not Stretch Then
-                length = 1
-                lengthOrig = 1
+                oldLength = 1
+                newLength = 1
             Else
-                length = DomainLength
-                lengthOrig = DomainObject.Length.Value("BaseUnits")
+                oldLength = DomainLength
+                newLength = DomainObject.Length.Value("BaseUnits")
             End If
 
             iLow = 0
@@ -188,21 +188,21 @@ Namespace PDEInterpCore
                 ' position.
                 If iLow = 0 AndAlso iHigh = 0 Then
                     For j = iLow To Elements
-                        If Me.Location(j) / length <= DomainObject.Value(i).Value("BaseUnits") / lengthOrig Then iLow = j
-                        If Me.Location(j) / length > DomainObject.Value(i).Value("BaseUnits") / lengthOrig Then Exit For
+                        If Me.Location(j) / oldLength <= DomainObject.Value(i).Value("BaseUnits") / newLength Then iLow = j
+                        If Me.Location(j) / oldLength > DomainObject.Value(i).Value("BaseUnits") / newLength Then Exit For
                     Next j
                     For j = iLow + 1 To Elements
-                        If Me.Location(j) / length >= DomainObject.Value(i).Value("BaseUnits") / lengthOrig Then
+                        If Me.Location(j) / oldLength >= DomainObject.Value(i).Value("BaseUnits") / newLength Then
                             iHigh = j
                             Exit For
                         End If
                     Next j
                     activeRange = True
                 Else
-                    If DomainObject.Value(i).Value("BaseUnits") / lengthOrig > Me.Location(iHigh) / length Then
+                    If DomainObject.Value(i).Value("BaseUnits") / newLength > Me.Location(iHigh) / oldLength Then
                         iLow = iHigh
                         For j = iLow + 1 To Elements
-                            If Me.Location(j) / length >= DomainObject.Value(i).Value("BaseUnits") / lengthOrig Then
+                            If Me.Location(j) / oldLength >= DomainObject.Value(i).Value("BaseUnits") / newLength Then
                                 iHigh = j
                                 Exit For
                             End If
@@ -247,8 +247,8 @@ Namespace PDEInterpCore
                             If HasStates AndAlso (Not IsSpatial) AndAlso (Not IsIntegral) Then v.Derivative = rvI.Derivative
                         Case Else
                             Try
-                                v.Value("BaseUnits") = LinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * length / lengthOrig, Me.Location(iLow), rvIL.Value, Me.Location(iHigh), rvIH.Value)
-                                If HasStates AndAlso (Not IsSpatial) AndAlso (Not IsIntegral) Then v.Derivative = LinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * length / lengthOrig, Me.Location(iLow), rvIL.Derivative, Me.Location(iHigh), rvIH.Derivative)
+                                v.Value("BaseUnits") = LinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * oldLength / newLength, Me.Location(iLow), rvIL.Value, Me.Location(iHigh), rvIH.Value)
+                                If HasStates AndAlso (Not IsSpatial) AndAlso (Not IsIntegral) Then v.Derivative = LinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * oldLength / newLength, Me.Location(iLow), rvIL.Derivative, Me.Location(iHigh), rvIH.Derivative)
                             Catch ex As Exception
                                 DomainObject.Application.Msg("PDEInterpolate: Error in interpolation at point (" & i.ToString & ") - " & ex.Message)
                             End Try

@@ -24,24 +24,24 @@ Public Class VarArray2D
         Dim i, j, k, yl, yh, xl, xh As Integer
         Dim v As Object
         Dim key As String
-        Dim calcl, calch As Boolean
-        Dim lbu, ubu As Double
+        Dim xBracketMoved, yBracketMoved As Boolean
+        Dim oldLength, newLength As Double
 
         ' Without stretching, element locations and node values are compared as they are. With
         ' stretching, both are scaled to a fraction of their own length. For example, with
         ' DomainLength 2 and a 4 m domain, element location 1 and node 2 m both map to 0.5.
         If Stretch = False Then
-            lbu = 1.0#
-            ubu = 1.0#
+            oldLength = 1.0#
+            newLength = 1.0#
         Else
-            lbu = Me.DomainLength
-            ubu = Me.DomainObject.Length.Value("BaseUnits")
+            oldLength = Me.DomainLength
+            newLength = Me.DomainObject.Length.Value("BaseUnits")
         End If
 
         'Loop over interpolation points
         xl = 0
         xh = 0
-        calcl = True
+        xBracketMoved = True
 
         ' The bracket indices xl/xh persist across i, and the search only moves forward. This
         ' relies on domain node values increasing with i.
@@ -50,82 +50,82 @@ Public Class VarArray2D
             'Build data for second direction 
             yl = 0
             yh = 0
-            calch = True
+            yBracketMoved = True
 
             ' xl becomes the last element at or below the node, and xh the first element after xl
             ' at or above it.
             If xl = 0 And xh = 0 Then   'This is the first time through
                 For k = xl To Me.Elements
-                    If Me.Location(k) / lbu <= Me.DomainObject.Value(i).Value("BaseUnits") / ubu Then xl = k        'Should never not equal at least a value of zero
-                    If Me.Location(k) / lbu > Me.DomainObject.Value(i).Value("BaseUnits") / ubu Then Exit For
+                    If Me.Location(k) / oldLength <= Me.DomainObject.Value(i).Value("BaseUnits") / newLength Then xl = k        'Should never not equal at least a value of zero
+                    If Me.Location(k) / oldLength > Me.DomainObject.Value(i).Value("BaseUnits") / newLength Then Exit For
                 Next
                 For k = xl + 1 To Me.Elements
-                    If Me.Location(k) / lbu >= Me.DomainObject.Value(i).Value("BaseUnits") / ubu Then xh = k : Exit For
+                    If Me.Location(k) / oldLength >= Me.DomainObject.Value(i).Value("BaseUnits") / newLength Then xh = k : Exit For
                 Next
-                calcl = True
+                xBracketMoved = True
             Else    'We can assume that Elements, Location() and DomainObject have not changed since we looped.
                 'That is, the previous call did not cause a repeat and new elements were not added
                 'So, the index into the Location() array for this call to x should be the same or higher than the
                 'last call.  We need to simply search forward to find the correct index value.
 
-                If Me.DomainObject.Value(i).Value("BaseUnits") / ubu > Me.Location(xh) / lbu Then
+                If Me.DomainObject.Value(i).Value("BaseUnits") / newLength > Me.Location(xh) / oldLength Then
                     ' This runs only when the node has passed the current upper bracket. The search
                     ' resumes from the old upper, and the lower follows it to the last element below
                     ' the node.
                     xl = xh
                     For k = xl + 1 To Me.Elements
-                        If Me.Location(k) / lbu >= Me.DomainObject.Value(i).Value("BaseUnits") / ubu Then xh = k : Exit For
+                        If Me.Location(k) / oldLength >= Me.DomainObject.Value(i).Value("BaseUnits") / newLength Then xh = k : Exit For
                         ' An element passed on the way becomes the lower bracket, and the upper too if
                         ' no element lies at or past the node.
                         xl = k
                         xh = k
                     Next
-                    calcl = True
+                    xBracketMoved = True
                 Else
-                    ' When the bracket is unchanged, calcl stays False so the four corner entries
-                    ' are not looked up again.
-                    calcl = False
+                    ' When the bracket is unchanged, xBracketMoved stays False so the four corner
+                    ' entries are not looked up again.
+                    xBracketMoved = False
                 End If
 
             End If
 
             ' yl/yh are reset for every i, so the y bracket is searched from the start on each row
-            ' and calch is True at j = 0.
+            ' and yBracketMoved is True at j = 0.
             For j = 0 To Me.DomainObject.EndNode.Value
 
                 If yl = 0 And yh = 0 Then   'This is the first time through
                     For k = yl To Me.Elements
-                        If Me.Location(k) / lbu <= Me.DomainObject.Value(j).Value("BaseUnits") / ubu Then yl = k       'Should never not equal at least a value of zero
-                        If Me.Location(k) / lbu > Me.DomainObject.Value(j).Value("BaseUnits") / ubu Then Exit For
+                        If Me.Location(k) / oldLength <= Me.DomainObject.Value(j).Value("BaseUnits") / newLength Then yl = k       'Should never not equal at least a value of zero
+                        If Me.Location(k) / oldLength > Me.DomainObject.Value(j).Value("BaseUnits") / newLength Then Exit For
                     Next
                     For k = yl + 1 To Me.Elements
-                        If Me.Location(k) / lbu >= Me.DomainObject.Value(j).Value("BaseUnits") / ubu Then yh = k : Exit For
+                        If Me.Location(k) / oldLength >= Me.DomainObject.Value(j).Value("BaseUnits") / newLength Then yh = k : Exit For
                     Next
-                    calch = True
+                    yBracketMoved = True
                 Else 'We can assume that Elements, Location() and DomainObject have not changed since we looped.
                     'That is, the previous call did not cause a repeat and new elements were not added
                     'So, the index into the Location() array for this call to x should be the same or higher than the
                     'last call.  We need to simply search forward to find the correct index value.
 
-                    If Me.DomainObject.Value(j).Value("BaseUnits") / ubu > Me.Location(yh) / lbu Then
+                    If Me.DomainObject.Value(j).Value("BaseUnits") / newLength > Me.Location(yh) / oldLength Then
                         yl = yh
                         For k = yl + 1 To Me.Elements
-                            If Me.Location(k) / lbu >= Me.DomainObject.Value(j).Value("BaseUnits") / ubu Then yh = k : Exit For
+                            If Me.Location(k) / oldLength >= Me.DomainObject.Value(j).Value("BaseUnits") / newLength Then yh = k : Exit For
                             ' An element passed on the way becomes the lower bracket, and the upper too if
                             ' no element lies at or past the node.
                             yl = k
                             yh = k
                         Next
-                        calch = True
+                        yBracketMoved = True
                     Else
-                        calch = False
+                        yBracketMoved = False
                     End If
 
                 End If
 
                 ' f11 = (xl,yl), f12 = (xh,yl), f21 = (xl,yh), f22 = (xh,yh). The first key index
                 ' is the x direction.
-                If calcl = True Or calch = True Then
+                If xBracketMoved = True Or yBracketMoved = True Then
                     f11 = Me.ArrayValues(xl.ToString & "," & yl.ToString)
                     f12 = Me.ArrayValues(xh.ToString & "," & yl.ToString)
                     f21 = Me.ArrayValues(xl.ToString & "," & yh.ToString)
@@ -157,11 +157,11 @@ Public Class VarArray2D
                         If HasStates = True And IsSpatial = False And IsIntegral = False Then v.Derivative = fnode.Derivative
                     Else
                         Try
-                            ' The node coordinates are multiplied by lbu/ubu to bring them back to
-                            ' the scale of Location. In the example above, node 2 m becomes
+                            ' The node coordinates are multiplied by oldLength/newLength to bring them
+                            ' back to the scale of Location. In the example above, node 2 m becomes
                             ' element location 1.
-                            v.Value("BaseUnits") = Me.BiLinearInterpolate(Me.DomainObject.Value(i).Value("BaseUnits") * lbu / ubu, Me.DomainObject.Value(j).Value("BaseUnits") * lbu / ubu, Me.Location(xl), Me.Location(xh), Me.Location(yl), Me.Location(yh), f11.Value, f12.Value, f21.Value, f22.Value)
-                            If HasStates = True And IsSpatial = False And IsIntegral = False Then v.Derivative = Me.BiLinearInterpolate(Me.DomainObject.Value(i).Value("BaseUnits") * lbu / ubu, Me.DomainObject.Value(j).Value("BaseUnits") * lbu / ubu, Me.Location(xl), Me.Location(xh), Me.Location(yl), Me.Location(yh), f11.Derivative, f12.Derivative, f21.Derivative, f22.Derivative)       'Only interpolate states
+                            v.Value("BaseUnits") = Me.BiLinearInterpolate(Me.DomainObject.Value(i).Value("BaseUnits") * oldLength / newLength, Me.DomainObject.Value(j).Value("BaseUnits") * oldLength / newLength, Me.Location(xl), Me.Location(xh), Me.Location(yl), Me.Location(yh), f11.Value, f12.Value, f21.Value, f22.Value)
+                            If HasStates = True And IsSpatial = False And IsIntegral = False Then v.Derivative = Me.BiLinearInterpolate(Me.DomainObject.Value(i).Value("BaseUnits") * oldLength / newLength, Me.DomainObject.Value(j).Value("BaseUnits") * oldLength / newLength, Me.Location(xl), Me.Location(xh), Me.Location(yl), Me.Location(yh), f11.Derivative, f12.Derivative, f21.Derivative, f22.Derivative)       'Only interpolate states
                         Catch ex As Exception
                             ' An interpolation failure is reported and the loop continues, so that
                             ' variable keeps its previous value.

@@ -47,29 +47,29 @@ Public Class VarArray3D
         Dim StrVarName As String
         ' These flags mark that the i, j or k bracket changed on this point, so the cached corners
         ' must be reloaded.
-        Dim LeftFound, RightFound As Boolean
-        Dim Found3 As Boolean
-        Dim SValue As Double
-        Dim SLength As Double
+        Dim IBracketMoved, JBracketMoved As Boolean
+        Dim KBracketMoved As Boolean
+        Dim NewLength As Double
+        Dim OldLength As Double
 
         ' Without stretching, both grids are compared in their own units. With stretching, each
-        ' side is divided by its own length so both run over 0..1. For example, SLength 2 and
-        ' SValue 4 map source location 1 and target position 2 both to 0.5.
+        ' side is divided by its own length so both run over 0..1. For example, OldLength 2 and
+        ' NewLength 4 map source location 1 and target position 2 both to 0.5.
         If Not Stretch Then
-            SValue = 1.0#
-            SLength = 1.0#
+            NewLength = 1.0#
+            OldLength = 1.0#
         Else
-            SLength = DomainLength
+            OldLength = DomainLength
             ' The target length is read in base units to match the positions, which are also read
             ' with Value("BaseUnits").
-            SValue = DomainObject.Length.Value("BaseUnits")
+            NewLength = DomainObject.Length.Value("BaseUnits")
         End If
 
         ' il and ih are kept across the whole i loop. After the first scan they only move forward,
         ' so this relies on DomainObject.Value rising with i.
         il = 0
         ih = 0
-        LeftFound = True 'Left value found
+        IBracketMoved = True
         ' Target nodes run 0..EndNode on each axis and source indices run 0..Elements. The same
         ' DomainObject positions and the same Location array serve all three axes.
         For i = 0 To DomainObject.EndNode.Value
@@ -80,10 +80,10 @@ Public Class VarArray3D
             ' gives il = 1.
             If il = 0 And ih = 0 Then 'Find left and right locations
                 For j = il To Elements
-                    If Location(j) / SLength <= DomainObject.Value(i).Value("BaseUnits") / SValue Then
+                    If Location(j) / OldLength <= DomainObject.Value(i).Value("BaseUnits") / NewLength Then
                         il = j
                     End If
-                    If Location(j) / SLength > DomainObject.Value(i).Value("BaseUnits") / SValue Then
+                    If Location(j) / OldLength > DomainObject.Value(i).Value("BaseUnits") / NewLength Then
                         Exit For
                     End If
                 Next
@@ -91,21 +91,21 @@ Public Class VarArray3D
                 ' > il whenever one is found. If none is found, ih keeps its previous value. With
                 ' locations 0,1,2,3, a target of 1 gives ih = 2.
                 For j = il + 1 To Elements
-                    If Location(j) / SLength >= DomainObject.Value(i).Value("BaseUnits") / SValue Then
+                    If Location(j) / OldLength >= DomainObject.Value(i).Value("BaseUnits") / NewLength Then
                         ih = j
                         Exit For
                     End If
                 Next
                 ' A fresh scan always counts as a bracket change, so the corner cache is reloaded.
-                LeftFound = True
+                IBracketMoved = True
             Else
                 ' The bracket only moves forward, and only once the target passes Location(ih). il
                 ' takes the nearest location below the target. With locations 0,1,2,3, bracket
                 ' (0,1) and target 2.5, the new bracket is (2,3).
-                If DomainObject.Value(i).Value("BaseUnits") / SValue > Location(ih) / SLength Then
+                If DomainObject.Value(i).Value("BaseUnits") / NewLength > Location(ih) / OldLength Then
                     il = ih
                     For j = il + 1 To Elements
-                        If Location(j) / SLength >= DomainObject.Value(i).Value("BaseUnits") / SValue Then
+                        If Location(j) / OldLength >= DomainObject.Value(i).Value("BaseUnits") / NewLength Then
                             ih = j
                             Exit For
                         End If
@@ -114,11 +114,11 @@ Public Class VarArray3D
                         il = j
                         ih = j
                     Next
-                    LeftFound = True
+                    IBracketMoved = True
                 Else
                     ' When the bracket is unchanged the flag stays False, so the corner lookup can
                     ' be skipped if the other axes also kept theirs.
-                    LeftFound = False
+                    IBracketMoved = False
                 End If
             End If
 
@@ -129,26 +129,26 @@ Public Class VarArray3D
                 kh = 0
                 If jl = 0 And jh = 0 Then 'Find left and right locations
                     For k = jl To Elements
-                        If Location(k) / SLength <= DomainObject.Value(j).Value("BaseUnits") / SValue Then
+                        If Location(k) / OldLength <= DomainObject.Value(j).Value("BaseUnits") / NewLength Then
                             jl = k
                         End If
-                        If Location(k) / SLength > DomainObject.Value(j).Value("BaseUnits") / SValue Then
+                        If Location(k) / OldLength > DomainObject.Value(j).Value("BaseUnits") / NewLength Then
                             Exit For
                         End If
                     Next
                     For k = jl + 1 To Elements
-                        If Location(k) / SLength >= DomainObject.Value(j).Value("BaseUnits") / SValue Then
+                        If Location(k) / OldLength >= DomainObject.Value(j).Value("BaseUnits") / NewLength Then
                             jh = k
                             Exit For
                         End If
                     Next
-                    RightFound = True
+                    JBracketMoved = True
                 Else
                     ' Forward-only update for the j bracket, under the same rule as for i.
-                    If DomainObject.Value(j).Value("BaseUnits") / SValue > Location(jh) / SLength Then
+                    If DomainObject.Value(j).Value("BaseUnits") / NewLength > Location(jh) / OldLength Then
                         jl = jh
                         For k = jl + 1 To Elements
-                            If Location(k) / SLength >= DomainObject.Value(j).Value("BaseUnits") / SValue Then
+                            If Location(k) / OldLength >= DomainObject.Value(j).Value("BaseUnits") / NewLength Then
                                 jh = k
                                 Exit For
                             End If
@@ -157,9 +157,9 @@ Public Class VarArray3D
                             jl = k
                             jh = k
                         Next
-                        RightFound = True
+                        JBracketMoved = True
                     Else
-                        RightFound = False
+                        JBracketMoved = False
                     End If
                 End If
 
@@ -168,27 +168,27 @@ Public Class VarArray3D
                     ' j, so the first k always does a full scan.
                     If kl = 0 And kh = 0 Then 'If we dont have a left location already, find one 
                         For n = kl To Elements
-                            If Location(n) / SLength <= DomainObject.Value(k).Value("BaseUnits") / SValue Then
+                            If Location(n) / OldLength <= DomainObject.Value(k).Value("BaseUnits") / NewLength Then
                                 kl = n
                             End If
-                            If Location(n) / SLength > DomainObject.Value(k).Value("BaseUnits") / SValue Then
+                            If Location(n) / OldLength > DomainObject.Value(k).Value("BaseUnits") / NewLength Then
                                 Exit For
                             End If
                         Next
 
                         For n = kl + 1 To Elements
-                            If Location(n) / SLength >= DomainObject.Value(k).Value("BaseUnits") / SValue Then
+                            If Location(n) / OldLength >= DomainObject.Value(k).Value("BaseUnits") / NewLength Then
                                 kh = n
                                 Exit For
                             End If
                         Next
-                        Found3 = True
+                        KBracketMoved = True
                     Else
                         ' Forward-only update for the k bracket, under the same rule as for i.
-                        If DomainObject.Value(k).Value("BaseUnits") / SValue > Location(kh) / SLength Then 'if we need to update our location
+                        If DomainObject.Value(k).Value("BaseUnits") / NewLength > Location(kh) / OldLength Then 'if we need to update our location
                             kl = kh
                             For n = kl + 1 To Elements
-                                If Location(n) / SLength >= DomainObject.Value(k).Value("BaseUnits") / SValue Then
+                                If Location(n) / OldLength >= DomainObject.Value(k).Value("BaseUnits") / NewLength Then
                                     kh = n
                                     Exit For
                                 End If
@@ -197,17 +197,17 @@ Public Class VarArray3D
                                 kl = n
                                 kh = n
                             Next
-                            Found3 = True
+                            KBracketMoved = True
                         Else
-                            Found3 = False
+                            KBracketMoved = False
                         End If
                     End If
 
                     ' The eight corners are reloaded only when some bracket moved; otherwise the
                     ' references from the previous point are reused. kl and kh are reset for every
-                    ' j, so the first k of each j always sets Found3, and the cache is filled
+                    ' j, so the first k of each j always sets KBracketMoved, and the cache is filled
                     ' before it is read.
-                    If LeftFound Or RightFound Or Found3 Then
+                    If IBracketMoved Or JBracketMoved Or KBracketMoved Then
                         ' The key format "i,j,k" must match the one built in GetValues.
                         CLT = CType(ArrayValues(il.ToString & "," & jl.ToString & "," & kl.ToString), RealVariable)
                         CLS = CType(ArrayValues(ih.ToString & "," & jl.ToString & "," & kl.ToString), RealVariable)
@@ -253,21 +253,21 @@ Public Class VarArray3D
                             End If
                         Else
                             Try
-                                ' Each target coordinate is multiplied by SLength / SValue to
+                                ' Each target coordinate is multiplied by OldLength / NewLength to
                                 ' bring it back to the source length scale before it is compared
-                                ' with Location. For example, SLength 2, SValue 4 and target 3
+                                ' with Location. For example, OldLength 2, NewLength 4 and target 3
                                 ' give 1.5.
                                 Var.Value("BaseUnits") = _
-                                    TriLinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * SLength / SValue, DomainObject.Value(j).Value("BaseUnits") * SLength / SValue, _
-                                    DomainObject.Value(k).Value("BaseUnits") * SLength / SValue, _
+                                    TriLinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * OldLength / NewLength, DomainObject.Value(j).Value("BaseUnits") * OldLength / NewLength, _
+                                    DomainObject.Value(k).Value("BaseUnits") * OldLength / NewLength, _
                                     Location(il), Location(ih), Location(jl), Location(jh), Location(kl), Location(kh), _
                                     CLT.Value, CLS.Value, CRT.Value, CRS.Value, CLT2.Value, CLS2.Value, CRT2.Value, CRS2.Value)
 
                                 If HasStates AndAlso Not IsSpatial AndAlso Not IsIntegral Then
                                     Var.Derivative = _
-                                        TriLinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * SLength / SValue, _
-                                        DomainObject.Value(j).Value("BaseUnits") * SLength / SValue, _
-                                        DomainObject.Value(k).Value("BaseUnits") * SLength / SValue, _
+                                        TriLinearInterpolate(DomainObject.Value(i).Value("BaseUnits") * OldLength / NewLength, _
+                                        DomainObject.Value(j).Value("BaseUnits") * OldLength / NewLength, _
+                                        DomainObject.Value(k).Value("BaseUnits") * OldLength / NewLength, _
                                         Location(il), Location(ih), Location(jl), Location(jh), Location(kl), Location(kh), _
                                         CLT.Derivative, CLS.Derivative, CRT.Derivative, CRS.Derivative, _
                                         CLT2.Derivative, CLS2.Derivative, CRT2.Derivative, CRS2.Derivative)
